@@ -148,9 +148,9 @@ Public Class MemberHistoryTests
         Assert.Equal({"C Cake 0"}, TopSales(5))
     End Sub
 
-    Private Function PurchaseHistory(ByVal memberID As Integer) As List(Of Data_MemberPurchaseHistory)
+    Private Function PurchaseHistory() As List(Of Data_MemberPurchaseHistory)
         Dim list As List(Of Data_MemberPurchaseHistory) = Nothing
-        Assert.True(History.ListMemberPurchaseHistory(dbUtil, conn, memberID, 1, list, resultText), resultText)
+        Assert.True(History.ListMemberPurchaseHistory(dbUtil, conn, 7, 1, list, resultText), resultText)
         Return list
     End Function
 
@@ -159,7 +159,7 @@ Public Class MemberHistoryTests
         Insert("MemberSaleHistory", 7, #12/1/2026#, #12/1/2026 12:30:00 PM#, 15.5, "Central")
         Insert("MemberSaleHistory", 7, #12/10/2026#, #12/10/2026 7:00:00 PM#, 30, "North")
         Insert("MemberSaleHistory", 8, #12/11/2026#, #12/11/2026 7:00:00 PM#, 99, "North")
-        Dim list = PurchaseHistory(7)
+        Dim list = PurchaseHistory()
         Assert.Equal({"2026-12-10 2026-12-10 19:00 30 North", "2026-12-01 2026-12-01 12:30 15.5 Central"},
                      list.Select(Function(h) h.dUseDate.ToString("yyyy-MM-dd ") & h.dUseDateTime.ToString("yyyy-MM-dd HH:mm ") & h.fTotalPrice.ToString("0.##", CultureInfo.InvariantCulture) & " " & h.szUseShopName))
     End Sub
@@ -176,7 +176,7 @@ Public Class MemberHistoryTests
             Insert("OrderDiscountDetail", 1, t, 1, t)
             Insert("OrderDiscountDetail", 2, t, 1, 0.5)
         Next
-        Dim list = PurchaseHistory(7)
+        Dim list = PurchaseHistory()
         Assert.Equal(Enumerable.Range(2, 10).Reverse().Select(Function(t) New Date(2026, 12, t)), list.Select(Function(h) h.dUseDate))
         Assert.Equal(New Date(2026, 12, 11, 18, 0, 0), list(0).dUseDateTime)
         Assert.Equal(11.5D, list(0).fTotalPrice)
