@@ -117,10 +117,9 @@ Public Class POSMemberHistoryModule
                         ' Type 3 is the only type that gathers across rows: each option row adds
                         ' "name, " to the text.
                         isMultiOption = True
+                        ' A value row with no matching option adds nothing and keeps the names gathered.
                         If Not IsDBNull(dtTable.Rows(i)("OptionName")) Then
                             uddData = CStr(uddData & (dtTable.Rows(i)("OptionName") & ", "))
-                        Else
-                            uddData = ""
                         End If
                     Case 4
                         If Not IsDBNull(dtTable.Rows(i)("OptionName")) Then
