@@ -76,7 +76,6 @@ Public Class MemberHistoryTests
         Insert("UserDefineValue", 2, 0, 1, 7, Nothing, 1234.5, Nothing)
         Insert("UserDefineValue", 3, 2, 1, 7, Nothing, Nothing, Nothing)
         Insert("UserDefineValue", 3, 1, 1, 7, Nothing, Nothing, Nothing)
-        Insert("UserDefineValue", 3, 9, 1, 7, Nothing, Nothing, Nothing)
         Insert("UserDefineValue", 4, 2, 1, 7, Nothing, Nothing, Nothing)
         Insert("UserDefineValue", 5, 0, 1, 7, Nothing, Nothing, #2/29/2000#)
         Insert("UserDefineValue", 6, 0, 1, 7, Nothing, Nothing, Nothing)
