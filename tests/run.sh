@@ -17,5 +17,4 @@ mysqladmin ping
 mysql -e "CREATE DATABASE IF NOT EXISTS pos_test;
   CREATE USER IF NOT EXISTS 'pos'@'127.0.0.1' IDENTIFIED BY 'pos';
   GRANT ALL ON pos_test.* TO 'pos'@'127.0.0.1';"
-export POS_TEST_DB="${POS_TEST_DB:-Server=127.0.0.1;Database=pos_test;User ID=pos;Password=pos}"
 dotnet test tests
