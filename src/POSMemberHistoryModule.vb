@@ -287,18 +287,16 @@ Friend Class MemberHistorySQL
 
     Public Shared Function GetMemberUDDFullDetail(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal memberID As Integer) As DataTable
         Dim sSQL As String
-        Dim oTemp As DataTable
-        Dim firstString As String
-        Dim UDDListSQL As String
+        Dim displayAtFrontColumn As DataTable
+        Dim displayAtFrontFilter As String
 
         ' DESCRIBE returns a row only when the DisplayAtFront column exists. The filter is added
         ' only then, so the query also runs on schemas without that column.
-        firstString = "Describe UserDefineData DisplayAtFront "
-        oTemp = dbUtil.List(firstString, objCnn)
-        If oTemp.Rows.Count = 0 Then
-            UDDListSQL = ""
+        displayAtFrontColumn = dbUtil.List("Describe UserDefineData DisplayAtFront ", objCnn)
+        If displayAtFrontColumn.Rows.Count = 0 Then
+            displayAtFrontFilter = ""
         Else
-            UDDListSQL = " AND udd.DisplayAtFront = 1 "
+            displayAtFrontFilter = " AND udd.DisplayAtFront = 1 "
         End If
 
         sSQL = "Select udd.UDDName, udv.*, udo.OptionName, udg.UDDGName, udd.UDDGID, udd.UDDTypeID" & _
@@ -307,7 +305,7 @@ Friend Class MemberHistorySQL
                " LEFT OUTER JOIN UserDefineOption udo ON  udv.UDDID = udo.UDDID AND udv.OptionID = udo.OptionID" & _
                " Where udd.Deleted = 0 AND udv.MemberOrStaff = 1 AND  udv.MemberStaffID = " & memberID & _
                " AND udg.Deleted = 0 AND udd.UDDPropID = 1 " & _
-               UDDListSQL & _
+               displayAtFrontFilter & _
                " Order By udg.UDDGOrder, udd.UDDID, udv.OptionID "
 
         Return dbUtil.List(sSQL, objCnn)
