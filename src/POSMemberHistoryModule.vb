@@ -119,7 +119,7 @@ Public Class POSMemberHistoryModule
                         isMultiOption = True
                         ' A value row with no matching option adds nothing and keeps the names gathered.
                         If Not IsDBNull(dtTable.Rows(i)("OptionName")) Then
-                            uddData = CStr(uddData & (dtTable.Rows(i)("OptionName") & ", "))
+                            uddData = uddData & dtTable.Rows(i)("OptionName") & ", "
                         End If
                     Case 4
                         If Not IsDBNull(dtTable.Rows(i)("OptionName")) Then
